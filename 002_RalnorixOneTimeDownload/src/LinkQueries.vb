@@ -1,0 +1,117 @@
+Imports System.Data.OleDb
+Imports System.Text.RegularExpressions
+
+Partial Friend Class LinkQueries
+
+    Friend Shared LinkIdPattern As Regex
+    Friend Shared ParentIdPattern As Regex
+    Friend Shared DatePattern As Regex
+    Friend Shared PathPattern As Regex
+    Friend Shared ExclusionPattern As Regex
+    Friend Shared AddressPattern As Regex
+
+    ''' <summary>
+    ''' The current time goes in as a literal wrapped in the probed delimiter. For example, in
+    ''' en-US culture it reads #6/13/2003 3:05 PM#.
+    ''' </summary>
+    Friend Shared Function DeleteExpiredSql(ByVal DateDelimiter As Char) As String
+        Dim sql As String = "DELETE * from Links WHERE ( ValidUntil< " & DateDelimiter & FormatDate(Now, 0) & DateDelimiter & ")"
+        Return sql
+    End Function
+
+    ''' <summary>
+    ''' Numbers and the expiration date are built into the text in quotes. Path, Description and
+    ''' ParentID go through parameters and are included only when non-empty, so an empty string
+    ''' leaves that column NULL.
+    ''' </summary>
+    Friend Shared Function InsertLink(ByVal conn As IDbConnection, ByVal LinkId As String, ByVal FilePath As String, ByVal Description As String, _
+                ByVal ExpirationDate As DateTime, ByVal ActiveHours As Integer, ByVal MaxIPs As Integer, ByVal ParentID As String, ByVal ExclusionSet As Integer) As Boolean
+
+        Dim command As IDbCommand = conn.CreateCommand()
+
+        Dim sw As New Text.StringBuilder()
+
+        ' Optional columns are appended in the same order as their values below. The two lists
+        ' must stay aligned.
+        sw.Append("INSERT INTO Links (LinkID, ValidUntil, ActiveTime, ExclusionSet, MaxIPs")
+        If FilePath <> "" Then
+            sw.Append(", Path")
+        End If
+
+        If Description <> "" Then
+            sw.Append(", Description")
+        End If
+
+        If ParentID <> "" Then
+            sw.Append(", ParentID")
+        End If
+
+        sw.Append(") ")
+        sw.Append("VALUES ('")
+
+        sw.Append(LinkId)
+        sw.Append("', '")
+        sw.Append(FormatDate(ExpirationDate, 0))
+
+        sw.Append("', '")
+        sw.Append(ActiveHours.ToString())
+
+        sw.Append("', '")
+        sw.Append(ExclusionSet.ToString())
+
+        sw.Append("', '")
+        sw.Append(MaxIPs.ToString())
+        sw.Append("'")
+
+        If FilePath <> "" Then
+            sw.Append(", ")
+            sw.Append(AddTextParameter(command, "Path", FilePath))
+        End If
+
+        If Description <> "" Then
+            sw.Append(", ")
+            sw.Append(AddTextParameter(command, "Description", Description))
+        End If
+
+        If ParentID <> "" Then
+            sw.Append(", ")
+            sw.Append(AddTextParameter(command, "ParentID", ParentID))
+        End If
+
+        sw.Append(") ")
+
+        command.CommandText = sw.ToString()
+        command.ExecuteNonQuery()
+        command.Dispose()
+    End Function
+
+    ' Adds a text parameter to the command and returns the placeholder to use in the SQL text
+    Private Shared Function AddTextParameter(ByVal command As IDbCommand, ByVal name As String, ByVal value As String) As String
+        ' OleDb binds "?" markers by position, so parameters must be added in placeholder
+        ' order. SqlClient binds by the "@name" placeholder.
+        Dim param As IDbDataParameter = command.CreateParameter()
+        param.ParameterName = "@" & name
+        param.DbType = DbType.String
+        param.Value = value
+        command.Parameters.Add(param)
+
+        If TypeOf command Is OleDbCommand Then
+            Return "?"
+        End If
+        Return param.ParameterName
+    End Function
+
+    ''' <summary>
+    ''' Uses current-culture short date and short time, so seconds are dropped. addDays is
+    ''' applied only when it is positive. For example, 13 June 2003 15:05:42 in en-US gives
+    ''' "6/13/2003 3:05 PM".
+    ''' </summary>
+    Friend Shared Function FormatDate(ByVal value As DateTime, ByVal addDays As Integer) As String
+        Dim result As DateTime = value
+        If addDays > 0 Then
+            result = result.AddDays(addDays)
+        End If
+        Return result.ToShortDateString() & " " & result.ToShortTimeString()
+    End Function
+
+End Class
