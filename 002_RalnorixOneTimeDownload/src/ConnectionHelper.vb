@@ -25,6 +25,35 @@ Partial Friend Class ConnectionHelper
         End Select
     End Function
 
+    Public Sub New(ByVal Connection As IDbConnection, ByVal ConnectionType As DatabaseProvider)
+        m_dbConnection = Connection
+        m_ConnectionType = ConnectionType
+    End Sub
+
+    ''' <summary>
+    ''' The select runs on the helper's connection with the query's values as parameters. Unless
+    ''' ReadOnlyQuery is set, a command builder is attached, so Update writes changed rows back.
+    ''' </summary>
+    Public Function CreateDataAdapter(ByVal Query As LinkQuery, ByVal ReadOnlyQuery As Boolean) As IDataAdapter
+        Dim command As IDbCommand = CreateCommand()
+        command.CommandText = Query.AddParameters(command)
+
+        Select Case m_ConnectionType
+            Case DatabaseProvider.SqlClient
+                m_SqlAdapter = New SqlDataAdapter(CType(command, SqlCommand))
+                If Not ReadOnlyQuery Then
+                    m_SqlBuilder = New SqlCommandBuilder(m_SqlAdapter)
+                End If
+                Return m_SqlAdapter
+            Case DatabaseProvider.OleDb
+                m_OleAdapter = New OleDbDataAdapter(CType(command, OleDbCommand))
+                If Not ReadOnlyQuery Then
+                    m_OleBuilder = New OleDbCommandBuilder(m_OleAdapter)
+                End If
+                Return m_OleAdapter
+        End Select
+    End Function
+
     ''' <summary>
     ''' Commands are created on the helper's connection, so they run on whatever connection the
     ''' caller supplied.

@@ -85,7 +85,7 @@ Public Class LinkManager
                 ' The state is checked again after verifying inside the lock, because another
                 ' thread may have changed it while this one waited.
                 If Not currentLicense.Licensed AndAlso Not currentLicense.DemoVersion Then
-                    Throw OneTimeDownloadException.CreateException(OneTimeDownloadException.OneTimeDownloadExceptionTypes.VerificationError, currentLicense.GetResultDescription(licenseStatus))
+                    Throw OneTimeDownloadException.CreateException(OneTimeDownloadException.OneTimeDownloadExceptionTypes.VerificationError, New String() {currentLicense.GetResultDescription(licenseStatus)})
                 End If
             End SyncLock
         End If

@@ -20,6 +20,41 @@ Partial Friend Class LinkQueries
     End Function
 
     ''' <summary>
+    ''' The link's row whatever its state.
+    ''' </summary>
+    Friend Shared Function SelectLink(ByVal LinkId As String) As LinkQuery
+        Return SelectLink(LinkId, False, "'"c)
+    End Function
+
+    ''' <summary>
+    ''' The link's row. With SkipExcluded set, a link marked Excluded gives no row.
+    ''' </summary>
+    Friend Shared Function SelectLink(ByVal LinkId As String, ByVal SkipExcluded As Boolean, ByVal DateDelimiter As Char) As LinkQuery
+        Dim sql As String = "SELECT * FROM Links WHERE LinkID = @LinkID"
+        If SkipExcluded Then
+            sql &= " AND (Excluded = 0 OR Excluded IS NULL)"
+        End If
+        Return New LinkQuery(sql, LinkId)
+    End Function
+
+    ''' <summary>
+    ''' LinkID and Description of the parent's child links that are neither excluded nor past
+    ''' ValidUntil.
+    ''' </summary>
+    Friend Shared Function SelectChildLinks(ByVal ParentId As String, ByVal DateDelimiter As Char) As LinkQuery
+        Return New LinkQuery("SELECT LinkID, Description FROM Links WHERE ParentID = @ParentID" & _
+            " AND (Excluded = 0 OR Excluded IS NULL) AND ValidUntil >= @Now", ParentId, Now)
+    End Function
+
+    ''' <summary>
+    ''' The parent's other unexpired child links in the same exclusion set.
+    ''' </summary>
+    Friend Shared Function SelectSiblings(ByVal ParentId As String, ByVal LinkId As String, ByVal ExclusionSet As Integer, ByVal DateDelimiter As Char) As LinkQuery
+        Return New LinkQuery("SELECT * FROM Links WHERE ParentID = @ParentID AND LinkID <> @LinkID" & _
+            " AND ExclusionSet = @ExclusionSet AND ValidUntil >= @Now", ParentId, LinkId, ExclusionSet, Now)
+    End Function
+
+    ''' <summary>
     ''' Numbers and the expiration date are built into the text in quotes. Path, Description and
     ''' ParentID go through parameters and are included only when non-empty, so an empty string
     ''' leaves that column NULL.
@@ -114,4 +149,37 @@ Partial Friend Class LinkQueries
         Return result.ToShortDateString() & " " & result.ToShortTimeString()
     End Function
 
+End Class
+
+''' <summary>
+''' A SELECT with "@name" placeholders and their values, in the order the placeholders appear.
+''' </summary>
+Friend Class LinkQuery
+    Friend ReadOnly Sql As String
+    Friend ReadOnly Values As Object()
+
+    Friend Sub New(ByVal Sql As String, ByVal ParamArray Values As Object())
+        Me.Sql = Sql
+        Me.Values = Values
+    End Sub
+
+    ''' <summary>
+    ''' Adds the values to the command in placeholder order and returns the text to run. OleDb
+    ''' binds "?" markers by position, SqlClient binds by the "@name" placeholder.
+    ''' </summary>
+    Friend Function AddParameters(ByVal command As IDbCommand) As String
+        Dim index As Integer = 0
+        For Each placeholder As Match In Regex.Matches(Sql, "@\w+")
+            Dim param As IDbDataParameter = command.CreateParameter()
+            param.ParameterName = placeholder.Value
+            param.Value = Values(index)
+            command.Parameters.Add(param)
+            index += 1
+        Next
+
+        If TypeOf command Is OleDbCommand Then
+            Return Regex.Replace(Sql, "@\w+", "?")
+        End If
+        Return Sql
+    End Function
 End Class

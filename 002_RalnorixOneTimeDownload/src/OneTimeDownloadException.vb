@@ -51,6 +51,7 @@ Public NotInheritable Class OneTimeDownloadException : Inherits ApplicationExcep
         ParentMissing
         NestedParents
         NoLicense
+        VerificationError
     End Enum
 
     Private m_ExceptionType As OneTimeDownloadExceptionTypes

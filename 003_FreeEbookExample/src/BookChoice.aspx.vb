@@ -44,7 +44,7 @@ Public Class BookChoice
             ' invalid link.
             strLinkId = Request("LinkID").ToString
         Catch ex As Exception
-            ErrorTransfer(Ralnorix.OneTimeDownload.LinkStatus.LinkInvalid)
+            ErrorTransfer(Ralnorix.OneTimeDownload.LinkStatus.Invalid)
             Exit Sub
         End Try
 
@@ -62,10 +62,10 @@ Public Class BookChoice
         Catch   'an error occured generating the object
             ' Any failure creating the manager or reading the links is reported as a database
             ' error.
-            ls = Ralnorix.OneTimeDownload.LinkStatus.GeneralDatabaseError
+            ls = Ralnorix.OneTimeDownload.LinkStatus.Exception
         End Try
 
-        If ls <> Ralnorix.OneTimeDownload.LinkStatus.Success Then
+        If ls <> Ralnorix.OneTimeDownload.LinkStatus.Valid Then
             ErrorTransfer(ls)
         Else
             ' Zero rows means no child links remain, which is shown as expired. One row hides the

@@ -34,7 +34,7 @@ Public Class FileDownloadPage
         Try
             strLinkId = Request("LinkID").ToString
         Catch ex As Exception
-            ErrorTransfer(Ralnorix.OneTimeDownload.LinkStatus.LinkInvalid)
+            ErrorTransfer(Ralnorix.OneTimeDownload.LinkStatus.Invalid)
             Exit Sub
         End Try
 
@@ -48,10 +48,10 @@ Public Class FileDownloadPage
                 Dim strPath As String
                 Dim ls As Ralnorix.OneTimeDownload.LinkStatus
 
-                ' ls is set by reference. The path is used only when ls is Success.
+                ' ls is set by reference. The path is used only when ls is Valid.
                 strPath = .GetFilePath(strLinkId, Request.UserHostAddress, ls)
 
-                If ls <> Ralnorix.OneTimeDownload.LinkStatus.Success Then
+                If ls <> Ralnorix.OneTimeDownload.LinkStatus.Valid Then
                     ' Server.Transfer ends the request with ThreadAbortException, which the empty
                     ' Catch cannot stop, so SendTheFile is not reached.
                     ErrorTransfer(ls)    'handle the problems

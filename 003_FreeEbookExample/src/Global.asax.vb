@@ -54,7 +54,7 @@ Public Class [Global]
             Case "oledb"
                 olp = Ralnorix.OneTimeDownload.DatabaseProvider.OleDb
             Case "sql"
-                olp = Ralnorix.OneTimeDownload.DatabaseProvider.SqlDatabase
+                olp = Ralnorix.OneTimeDownload.DatabaseProvider.SqlClient
             Case "odbc"
                 olp = Ralnorix.OneTimeDownload.DatabaseProvider.Odbc
         End Select

@@ -38,12 +38,12 @@ Public Class LinkInvalid
             ls = CType(Session("OTDLinkStatus"), Ralnorix.OneTimeDownload.LinkStatus)
         Catch ex As Exception
             ' A failed read is shown as an invalid link.
-            ls = Ralnorix.OneTimeDownload.LinkStatus.LinkInvalid ' Link transfer data can't be data had expired.
+            ls = Ralnorix.OneTimeDownload.LinkStatus.Invalid ' Link transfer data can't be data had expired.
         End Try
 
         Select Case ls
-            ' Success makes no message label visible.
-            Case Ralnorix.OneTimeDownload.LinkStatus.Success
+            ' Valid makes no message label visible.
+            Case Ralnorix.OneTimeDownload.LinkStatus.Valid
 
             Case Ralnorix.OneTimeDownload.LinkStatus.Excluded
                 lblExcluded.Visible = True
@@ -51,14 +51,14 @@ Public Class LinkInvalid
             Case Ralnorix.OneTimeDownload.LinkStatus.Expired
                 lblExpired.Visible = True
 
-            Case Ralnorix.OneTimeDownload.LinkStatus.LinkInvalid
+            Case Ralnorix.OneTimeDownload.LinkStatus.Invalid
                 lblLinkInvalid.Visible = True
 
-            ' WrongPlace is the status shown through lblIP.
-            Case Ralnorix.OneTimeDownload.LinkStatus.WrongPlace
+            ' IpLimited is the status shown through lblIP.
+            Case Ralnorix.OneTimeDownload.LinkStatus.IpLimited
                 lblIP.Visible = True
 
-            Case Ralnorix.OneTimeDownload.LinkStatus.GeneralDatabaseError
+            Case Ralnorix.OneTimeDownload.LinkStatus.Exception
                 lblServerError.Visible = True
 
         End Select

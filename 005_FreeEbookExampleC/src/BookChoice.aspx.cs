@@ -47,12 +47,12 @@ namespace FreeEbookExample_C
 			}
 			catch (System.Exception)
 			{
-				ErrorTransfer(LinkStatus.ARGUMENT_ERROR);
+				ErrorTransfer(LinkStatus.Invalid);
 				return;
 			}
 			string connectionString = Application["ConnectionString"].ToString();
 			DatabaseProvider pt = (DatabaseProvider)Application["ConnectionType"];
-			LinkStatus ls = LinkStatus.OTD_OK;
+			LinkStatus ls = LinkStatus.Valid;
 			
 			DataSet ds = null;
 			LinkManager otdmanager = null;
@@ -63,9 +63,9 @@ namespace FreeEbookExample_C
 			}
 			catch (System.Exception)
 			{
-				ls= LinkStatus.DATABASE_ERROR;
+				ls= LinkStatus.Exception;
 			}
-			if(ls != LinkStatus.OTD_OK)
+			if(ls != LinkStatus.Valid)
 			{
 				ErrorTransfer(ls);
 				return;
@@ -75,7 +75,7 @@ namespace FreeEbookExample_C
 			switch (iclick)
 			{
 				case 0:
-					ErrorTransfer(LinkStatus.EXPIRED);
+					ErrorTransfer(LinkStatus.Expired);
 					break;
 				case 1:
 					lblChoose.Visible = false;

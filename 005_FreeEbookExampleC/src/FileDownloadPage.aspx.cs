@@ -45,7 +45,7 @@ namespace FreeEbookExample_C
 			}
 			catch (System.Exception)
 			{
-				ErrorTransfer(LinkStatus.ARGUMENT_ERROR);
+				ErrorTransfer(LinkStatus.Invalid);
 				return;
 			}
 			string connectionString = Application["ConnectionString"].ToString();
@@ -54,10 +54,10 @@ namespace FreeEbookExample_C
 			{
 				LinkManager otdmanager = new LinkManager(connectionString, pt);
 	
-				LinkStatus ls = LinkStatus.OTD_OK;
+				LinkStatus ls = LinkStatus.Valid;
 				string filePath = otdmanager.GetFilePath(linkId, Request.UserHostAddress, ref ls);
 
-				if (ls != LinkStatus.OTD_OK)
+				if (ls != LinkStatus.Valid)
 				{
 					ErrorTransfer(ls);
 				}

@@ -25,7 +25,7 @@ namespace FreeEbookExample_C
 		protected void Application_Start(Object sender, EventArgs e)
 		{
 			string connectionString;
-			DatabaseProvider pt = DatabaseProvider.SQLSERVER;
+			DatabaseProvider pt = DatabaseProvider.SqlClient;
 			connectionString = ConfigurationSettings.AppSettings["connectionstring"];
 			Application.Add("ConnectionString", connectionString);
 
@@ -37,10 +37,10 @@ namespace FreeEbookExample_C
 			switch (connectionType)
 			{
 				case "oledb":
-					pt = DatabaseProvider.OLEDB;
+					pt = DatabaseProvider.OleDb;
 					break;
 				case "sql":
-					pt = DatabaseProvider.SQLSERVER;
+					pt = DatabaseProvider.SqlClient;
 					break;
 				case "odbc":
 					pt = DatabaseProvider.ODBC;

@@ -47,27 +47,27 @@ namespace FreeEbookExample_C
             }
             catch(Exception)
             {
-                ls = LinkStatus.ARGUMENT_ERROR;
+                ls = LinkStatus.Invalid;
 
             }
             switch (ls)
             {
-                case LinkStatus.OTD_OK:
+                case LinkStatus.Valid:
                     lblLinkInvalid.Visible = true;
                     break;
-                case LinkStatus.EXCLUDED:
+                case LinkStatus.Excluded:
                     lblExcluded.Visible = true;
                     break;
-                case LinkStatus.EXPIRED:
+                case LinkStatus.Expired:
                     lblExpired.Visible = true;
                     break;
-                case LinkStatus.ARGUMENT_ERROR:
+                case LinkStatus.Invalid:
                     lblLinkInvalid.Visible = true;
                     break;
-                case LinkStatus.IP_NOT_AUTHORISED:
+                case LinkStatus.IpLimited:
                     lblIP.Visible = true;
                     break;
-                case LinkStatus.DATABASE_ERROR:
+                case LinkStatus.Exception:
                     lblServerError.Visible = true; ;
                     break;
             }
