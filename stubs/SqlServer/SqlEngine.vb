@@ -9,7 +9,6 @@ Public Class ResultColumn
     Public Name As String
     Public TypeName As String
     Public Size As Integer
-    Public Nullable As Boolean
     Public IsKey As Boolean
     Public IsIdentity As Boolean
     Public BaseTable As String
@@ -111,7 +110,6 @@ Public Class SqlEngine
                 Dim declared As Match = Regex.Match(reader.GetDataTypeName(index).ToLowerInvariant(), "^(\w*)\s*(?:\((\d+)\))?")
                 column.TypeName = declared.Groups(1).Value
                 column.Size = If(declared.Groups(2).Success, Integer.Parse(declared.Groups(2).Value), 8000)
-                column.Nullable = Not False.Equals(info("AllowDBNull"))
                 column.IsKey = True.Equals(info("IsKey"))
                 column.IsIdentity = True.Equals(info("IsAutoIncrement"))
                 column.BaseTable = TryCast(info("BaseTableName"), String)

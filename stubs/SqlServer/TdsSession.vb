@@ -43,14 +43,22 @@ Public Class TdsSession
                 Dim packetType As Byte
                 Dim message As Byte() = ReadMessage(packetType)
                 If message Is Nothing Then Exit Do
-                Select Case packetType
-                    Case PacketPreLogin : Send(PreLoginReply())
-                    Case PacketLogin : Send(LoginReply(message))
-                    Case PacketBatch : Send(BatchReply(message))
-                    Case PacketRpc : Send(RpcReply(message))
-                    Case PacketAttention : Send(Done(&HFD, DoneAttention, 0, 0))
-                    Case Else : Send(Done(&HFD, 0, 0, 0))
-                End Select
+                Try
+                    Select Case packetType
+                        Case PacketPreLogin : Send(PreLoginReply())
+                        Case PacketLogin : Send(LoginReply(message))
+                        Case PacketBatch : Send(BatchReply(message))
+                        Case PacketRpc : Send(RpcReply(message))
+                        Case PacketAttention : Send(Done(&HFD, DoneAttention, 0, 0))
+                        Case Else : Send(Done(&HFD, 0, 0, 0))
+                    End Select
+                Catch ex As Exception When Not TypeOf ex Is IOException
+                    ' A request this stand-in cannot read is answered with an error, not silence.
+                    Dim reply As New BinaryWriter(New MemoryStream())
+                    WriteError(reply, ex.Message)
+                    reply.Write(Done(&HFD, DoneError, 0, 0))
+                    Send(ToBytes(reply))
+                End Try
             Loop
         Catch ex As IOException
         Finally
@@ -210,8 +218,13 @@ Public Class TdsSession
         For index As Integer = 2 To values.Count - 1
             parameters(values(index).Key) = values(index).Value
         Next
+        ' As in a stored procedure, SET options changed inside the call end with it.
+        Dim formatOnly As Boolean = m_Engine.FormatOnly
+        Dim browseMode As Boolean = m_Engine.BrowseMode
         Dim reply As New BinaryWriter(New MemoryStream())
         Dim failed As Boolean = WriteResults(reply, m_Engine.Execute(CStr(values(0).Value), parameters), &HFF)
+        m_Engine.FormatOnly = formatOnly
+        m_Engine.BrowseMode = browseMode
         reply.Write(CByte(&H79))
         reply.Write(0)
         reply.Write(Done(&HFE, If(failed, DoneError, 0S), 0, 0))
@@ -338,9 +351,9 @@ Public Class TdsSession
         reply.Write(CShort(result.Columns.Count))
         For Each column As ResultColumn In result.Columns
             reply.Write(0)
-            Dim flags As Short = If(column.Nullable, 1S, 0S)
-            flags = flags Or If(column.IsIdentity, &H10S, &H4S)
-            reply.Write(flags)
+            ' Every column is sent as nullable, so its values always carry their length, and all but
+            ' the identity as updatable (usUpdateable 2), which the client reads as not read-only.
+            reply.Write(CShort(1 Or If(column.IsIdentity, &H10, &H8)))
             Select Case ColumnKind(column)
                 Case "int", "smallint", "bigint"
                     reply.Write(CByte(&H26))
