@@ -11,7 +11,7 @@ Namespace OneTimeDownload.FreeEbookExample11
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
      System.Web.Services.WebServiceBindingAttribute(Name:="CreateNewLinkSoap",  _
-        [Namespace]:="http://OneTimeDownload.ralnorix.com/")>  _
+        [Namespace]:="http://onetimedownload.example/")>  _
     Public Class CreateNewLink
         Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
         
@@ -25,7 +25,7 @@ Namespace OneTimeDownload.FreeEbookExample11
         ''' Action and namespaces must match the service's, or it rejects the call. Wrapped literal
         ''' style sends Description inside a GetBookLink element.
         ''' </summary>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://OneTimeDownload.ralnorix.com/GetBookLink", RequestNamespace:="http://OneTimeDownload.ralnorix.com/", ResponseNamespace:="http://OneTimeDownload.ralnorix.com/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://onetimedownload.example/GetBookLink", RequestNamespace:="http://onetimedownload.example/", ResponseNamespace:="http://onetimedownload.example/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function GetBookLink(ByVal Description As String) As String
             ' Invoke finds the attribute above by this method name; results(0) holds the returned
             ' link text.

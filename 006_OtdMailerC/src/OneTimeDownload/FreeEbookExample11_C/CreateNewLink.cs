@@ -8,7 +8,7 @@ namespace OtdMailer_C.OneTimeDownload.FreeEbookExample11_C {
     
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
-    [System.Web.Services.WebServiceBindingAttribute(Name="CreateNewLinkSoap", Namespace="http://OneTimeDownload.ralnorix.com/")]
+    [System.Web.Services.WebServiceBindingAttribute(Name="CreateNewLinkSoap", Namespace="http://OneTimeDownload.example/")]
     public class CreateNewLink : System.Web.Services.Protocols.SoapHttpClientProtocol {
         
         public CreateNewLink() {
@@ -16,7 +16,7 @@ namespace OtdMailer_C.OneTimeDownload.FreeEbookExample11_C {
             this.Url = "http://localhost/FreeEbookExample11_C/CreateNewLink.asmx";
         }
         
-        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://OneTimeDownload.ralnorix.com/GetBookLink", RequestNamespace="http://OneTimeDownload.ralnorix.com/", ResponseNamespace="http://OneTimeDownload.ralnorix.com/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
+        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://OneTimeDownload.example/GetBookLink", RequestNamespace="http://OneTimeDownload.example/", ResponseNamespace="http://OneTimeDownload.example/", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
         public string GetBookLink(string Description) {
             object[] results = this.Invoke("GetBookLink", new object[] {
                         Description});

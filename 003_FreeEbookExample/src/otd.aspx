@@ -1,0 +1,1 @@
+<%@ Page Inherits="FreeEbookExample.FileDownloadPage" AutoEventWireup="false" %>

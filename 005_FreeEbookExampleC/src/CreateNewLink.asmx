@@ -1,0 +1,1 @@
+<%@ WebService Class="FreeEbookExample_C.CreateNewLink" %>

@@ -1,0 +1,1 @@
+<%@ Page Inherits="FreeEbookExample_C.FileDownloadPage" AutoEventWireup="false" %>
