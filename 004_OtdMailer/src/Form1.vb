@@ -34,7 +34,7 @@ Public Class Form1
             m_MailHtmlTemplate = ""
             ' The .txt and .htm/.html files sharing this base name are both loaded, so either can
             ' be picked.
-            pathname = Path.GetFileNameWithoutExtension(pathname)
+            pathname = Path.Combine(Path.GetDirectoryName(pathname), Path.GetFileNameWithoutExtension(pathname))
             If File.Exists(pathname + ".txt") Then
                 Dim mailreader As New StreamReader(pathname + ".txt")
                 m_MailTextTemplate = mailreader.ReadToEnd()

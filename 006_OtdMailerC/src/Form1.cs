@@ -330,7 +330,7 @@ namespace OtdMailer_C {
                 m_MailTextTemplate = "";
                 m_MailHtmlTemplate = "";
 
-                aUseFile = Path.GetFileNameWithoutExtension(aUseFile);
+                aUseFile = Path.Combine(Path.GetDirectoryName(aUseFile), Path.GetFileNameWithoutExtension(aUseFile));
                 if (File.Exists((aUseFile + ".txt")))
                 {
                     StreamReader aTextReader = new StreamReader((aUseFile + ".txt"));
