@@ -1,3 +1,4 @@
+' Part of the SQL Server stand-in (see Program.vb): runs the statements on SQLite.
 Imports System.Globalization
 Imports Mono.Data.Sqlite
 

@@ -1,3 +1,4 @@
+' Part of the SQL Server stand-in (see Program.vb): the TDS side of one client connection.
 Imports System.Globalization
 Imports System.Net.Sockets
 
@@ -77,6 +78,11 @@ Public Class TdsSession
             Dim header As Byte() = ReadExactly(8)
             If header Is Nothing Then Return Nothing
             packetType = header(0)
+            ' A connection handed on by SqlClient's pool asks for a reset: its SET options end.
+            If (header(1) And &H8) <> 0 Then
+                m_Engine.FormatOnly = False
+                m_Engine.BrowseMode = False
+            End If
             Dim length As Integer = header(2) * 256 + header(3)
             Dim body As Byte() = ReadExactly(length - 8)
             If body Is Nothing Then Return Nothing
