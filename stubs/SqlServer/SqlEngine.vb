@@ -154,7 +154,7 @@ Public Class SqlEngine
     ''' that read 0 until set, "DELETE * FROM", and date literals in the current culture's short
     ''' date and time.
     ''' </summary>
-    Public Shared Function Translate(ByVal statement As String) As String
+    Private Shared Function Translate(ByVal statement As String) As String
         Dim sql As String = Regex.Replace(statement, "\bint\s+IDENTITY(\s*\(\s*\d+\s*,\s*\d+\s*\))?\s+PRIMARY\s+KEY", "INTEGER PRIMARY KEY AUTOINCREMENT", RegexOptions.IgnoreCase)
         If Regex.IsMatch(sql, "^\s*CREATE\s+TABLE\b", RegexOptions.IgnoreCase) Then
             sql = Regex.Replace(sql, "\bbit\b", "bit DEFAULT 0", RegexOptions.IgnoreCase)

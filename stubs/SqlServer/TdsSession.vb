@@ -361,7 +361,7 @@ Public Class TdsSession
             ' the identity as updatable (usUpdateable 2), which the client reads as not read-only.
             reply.Write(CShort(1 Or If(column.IsIdentity, &H10, &H8)))
             Select Case ColumnKind(column)
-                Case "int", "smallint", "bigint"
+                Case "int"
                     reply.Write(CByte(&H26))
                     reply.Write(CByte(IntegerSize(column)))
                 Case "bit"
