@@ -269,12 +269,10 @@ Public Class LinkManager
         Dim info As FileInfo
         Dim counter As Integer
 
-        path = path.ToLower
-
         info = New FileInfo(path)
 
         Dim ext As String
-        ext = info.Extension
+        ext = info.Extension.ToLower
 
         ' Extensions are compared after lowercasing, so MimeMap keys must be lowercase and
         ' include the leading dot. Pages are redirected to rather than streamed.

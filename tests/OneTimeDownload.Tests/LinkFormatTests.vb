@@ -27,13 +27,13 @@ Public Class LinkFormatTests
     <Fact>
     Public Sub SendTheFileTakesTheContentTypeFromMimeMap()
         Dim manager As LinkManager = CreateManager()
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "otd-" & Guid.NewGuid().ToString("N"))
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "OTD-Books-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
-        File.WriteAllText(Path.Combine(folder, "book.pdf"), "%PDF")
+        File.WriteAllText(Path.Combine(folder, "Book.PDF"), "%PDF")
         File.WriteAllText(Path.Combine(folder, "book.xyz"), "data")
 
         Dim response As New HttpResponse(New StringWriter())
-        manager.SendTheFile(Path.Combine(folder, "book.pdf"), response)
+        manager.SendTheFile(Path.Combine(folder, "Book.PDF"), response)
         Assert.Equal("application/pdf", response.ContentType)
 
         response = New HttpResponse(New StringWriter())
