@@ -275,10 +275,20 @@ Public Class LinkManager
         ext = info.Extension.ToLower
 
         ' Extensions are compared after lowercasing, so MimeMap keys must be lowercase and
-        ' include the leading dot. Pages are redirected to rather than streamed.
+        ' include the leading dot. Pages are redirected to rather than streamed: a full path to
+        ' a page file in the application's folder by its URL there, a URL as it is.
         Select Case ext
             Case ".htm", ".html", ".asp", ".aspx"
-                response.Redirect(path)
+                Dim url As String = path
+                If IO.Path.IsPathRooted(path) AndAlso info.Exists Then
+                    Dim site As String = HttpRuntime.AppDomainAppPath.Replace("\"c, "/"c)
+                    Dim page As String = info.FullName.Replace("\"c, "/"c)
+                    If Not page.StartsWith(site, StringComparison.OrdinalIgnoreCase) Then
+                        Throw New FileLoadException("Unable to load requested file", info.Name)
+                    End If
+                    url = VirtualPathUtility.ToAbsolute("~/" & page.Substring(site.Length))
+                End If
+                response.Redirect(url)
                 response.Flush()
                 response.Close()
             Case Else

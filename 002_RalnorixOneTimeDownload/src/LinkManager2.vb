@@ -21,8 +21,8 @@ Friend Class LinkManager2
     ''' Shared by all instances and keyed by connection string, so the date-literal probe runs
     ''' only once per connection string.
     ''' </summary>
-    Dim Shared DateDelimList As New Hashtable
-    Const ExtractIpData = "((?<ip>(\d{1,3}\.){3}\d{1,3});?)+"
+    Dim Shared DateDelimList As Hashtable = Hashtable.Synchronized(New Hashtable)
+    Const ExtractIpData = "((?<ip>[^;]+);?)+"
     Shared IpRefex As Regex = New Regex(ExtractIpData)
 
     Public Sub New(ByVal ConnectionString As String, ByVal ConnectionType As DatabaseProvider)
@@ -46,7 +46,7 @@ Friend Class LinkManager2
         ' Once more than 50 connection strings are cached, the whole table is replaced instead
         ' of evicting single entries.
         If DateDelimList.Count > 50 Then
-            DateDelimList = New Hashtable
+            DateDelimList = Hashtable.Synchronized(New Hashtable)
         End If
 
         helper = New ConnectionHelper(m_connection, ConnectionType)
@@ -63,11 +63,11 @@ Friend Class LinkManager2
             Else
                 DateDelimiter = "'"c
             End If
-            DateDelimList.Add(ConnectionString, DateDelimiter)
+            DateDelimList(ConnectionString) = DateDelimiter
 
         Catch ex As Exception
             DateDelimiter = "'"c
-            DateDelimList.Add(ConnectionString, "'")
+            DateDelimList(ConnectionString) = "'"
 
         Finally
             ' Disposing the helper releases only adapters and builders. The connection stays
@@ -147,8 +147,7 @@ Friend Class LinkManager2
     End Function
 
     ''' <summary>
-    ''' When the query fails, the exception is swallowed and callers receive Nothing instead of
-    ''' a DataSet.
+    ''' When the query fails, the exception is passed on to the caller.
     ''' </summary>
     Friend Function GetChildLinks(ByVal ParentId As String) As DataSet
         Dim helper As ConnectionHelper
@@ -162,7 +161,7 @@ Friend Class LinkManager2
             Return oResult
 
         Catch ex As Exception
-
+            Throw ex
         Finally
             helper.Dispose()
         End Try
@@ -379,7 +378,7 @@ Friend Class LinkManager2
         Try
             helper = New ConnectionHelper(m_connection, m_ConnectionType)
             cmd = helper.CreateCommand()
-            cmd.CommandText = LinkQueries.DeleteExpiredSql(DateDelimiter)
+            cmd.CommandText = LinkQueries.DeleteExpiredSql(DateDelimiter).AddParameters(cmd)
             cmd.ExecuteNonQuery()
 
         Catch ex As Exception

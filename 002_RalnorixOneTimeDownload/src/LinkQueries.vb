@@ -11,12 +11,10 @@ Partial Friend Class LinkQueries
     Friend Shared AddressPattern As Regex
 
     ''' <summary>
-    ''' The current time goes in as a literal wrapped in the probed delimiter. For example, in
-    ''' en-US culture it reads #6/13/2003 3:05 PM#.
+    ''' The current time goes in as a parameter, so the server reads it whatever the culture.
     ''' </summary>
-    Friend Shared Function DeleteExpiredSql(ByVal DateDelimiter As Char) As String
-        Dim sql As String = "DELETE * from Links WHERE ( ValidUntil< " & DateDelimiter & FormatDate(Now, 0) & DateDelimiter & ")"
-        Return sql
+    Friend Shared Function DeleteExpiredSql(ByVal DateDelimiter As Char) As LinkQuery
+        Return New LinkQuery("DELETE * from Links WHERE ( ValidUntil< @Now)", Now)
     End Function
 
     ''' <summary>
@@ -55,9 +53,10 @@ Partial Friend Class LinkQueries
     End Function
 
     ''' <summary>
-    ''' Numbers and the expiration date are built into the text in quotes. Path, Description and
-    ''' ParentID go through parameters and are included only when non-empty, so an empty string
-    ''' leaves that column NULL.
+    ''' Numbers are built into the text in quotes and the expiration date goes through a
+    ''' parameter. Path, Description and ParentID go through parameters and are included only
+    ''' when non-empty, so an empty string leaves that column NULL. Returns True once the row is
+    ''' inserted.
     ''' </summary>
     Friend Shared Function InsertLink(ByVal conn As IDbConnection, ByVal LinkId As String, ByVal FilePath As String, ByVal Description As String, _
                 ByVal ExpirationDate As DateTime, ByVal ActiveHours As Integer, ByVal MaxIPs As Integer, ByVal ParentID As String, ByVal ExclusionSet As Integer) As Boolean
@@ -85,10 +84,10 @@ Partial Friend Class LinkQueries
         sw.Append("VALUES ('")
 
         sw.Append(LinkId)
-        sw.Append("', '")
-        sw.Append(FormatDate(ExpirationDate, 0))
+        sw.Append("', ")
+        sw.Append(AddTextParameter(command, "ValidUntil", ExpirationDate, DbType.DateTime))
 
-        sw.Append("', '")
+        sw.Append(", '")
         sw.Append(ActiveHours.ToString())
 
         sw.Append("', '")
@@ -116,17 +115,23 @@ Partial Friend Class LinkQueries
         sw.Append(") ")
 
         command.CommandText = sw.ToString()
-        command.ExecuteNonQuery()
-        command.Dispose()
+        Try
+            command.ExecuteNonQuery()
+        Finally
+            command.Dispose()
+        End Try
+        Return True
     End Function
 
-    ' Adds a text parameter to the command and returns the placeholder to use in the SQL text
-    Private Shared Function AddTextParameter(ByVal command As IDbCommand, ByVal name As String, ByVal value As String) As String
+    ' Adds a parameter, text unless another type is given, to the command and returns the
+    ' placeholder to use in the SQL text
+    Private Shared Function AddTextParameter(ByVal command As IDbCommand, ByVal name As String, ByVal value As Object, _
+                Optional ByVal type As DbType = DbType.String) As String
         ' OleDb binds "?" markers by position, so parameters must be added in placeholder
         ' order. SqlClient binds by the "@name" placeholder.
         Dim param As IDbDataParameter = command.CreateParameter()
         param.ParameterName = "@" & name
-        param.DbType = DbType.String
+        param.DbType = type
         param.Value = value
         command.Parameters.Add(param)
 

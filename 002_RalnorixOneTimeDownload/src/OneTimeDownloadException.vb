@@ -29,6 +29,13 @@ Public NotInheritable Class OneTimeDownloadException : Inherits ApplicationExcep
 
     Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.New(info, context)
+        m_ExceptionType = CType(info.GetInt32("ExceptionType"), OneTimeDownloadExceptionTypes)
+    End Sub
+
+    <SecurityPermission(SecurityAction.Demand, SerializationFormatter:=True)> _
+    Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+        MyBase.GetObjectData(info, context)
+        info.AddValue("ExceptionType", CInt(m_ExceptionType))
     End Sub
 
     'Each possible exception has its own enumerated value. This saves space in the

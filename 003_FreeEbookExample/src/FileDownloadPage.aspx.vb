@@ -52,8 +52,8 @@ Public Class FileDownloadPage
                 strPath = .GetFilePath(strLinkId, Request.UserHostAddress, ls)
 
                 If ls <> Ralnorix.OneTimeDownload.LinkStatus.Valid Then
-                    ' Server.Transfer ends the request with ThreadAbortException, which the empty
-                    ' Catch cannot stop, so SendTheFile is not reached.
+                    ' Server.Transfer ends the request with ThreadAbortException, which the
+                    ' Catch below lets pass, so SendTheFile is not reached.
                     ErrorTransfer(ls)    'handle the problems
                     Exit Sub
                 End If
@@ -61,7 +61,10 @@ Public Class FileDownloadPage
                 .SendTheFile(strPath, Response)
             End With
 
+        Catch ex As Threading.ThreadAbortException
+            ' Server.Transfer and Response.End end the request this way; that is no failure.
         Catch
+            ErrorTransfer(Ralnorix.OneTimeDownload.LinkStatus.Exception)
         End Try
     End Sub
 

@@ -64,8 +64,12 @@ namespace FreeEbookExample_C
 
 				otdmanager.SendTheFile(filePath, Response);
 			}
-			catch (System.Exception)
+			catch (System.Threading.ThreadAbortException)
 			{}
+			catch (System.Exception)
+			{
+				ErrorTransfer(LinkStatus.Exception);
+			}
 		}
 		private void ErrorTransfer(LinkStatus ls)
 		{

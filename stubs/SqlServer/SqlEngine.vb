@@ -151,8 +151,8 @@ Public Class SqlEngine
 
     ''' <summary>
     ''' Rewrites what SQL Server accepts and SQLite reads otherwise: IDENTITY keys, bit columns
-    ''' that read 0 until set, "DELETE * FROM", and date literals in the current culture's short
-    ''' date and time.
+    ''' that read 0 until set, "DELETE * FROM", and date literals, read month first as SQL Server's
+    ''' default language reads them, whatever the client's culture.
     ''' </summary>
     Private Shared Function Translate(ByVal statement As String) As String
         Dim sql As String = Regex.Replace(statement, "\bint\s+IDENTITY(\s*\(\s*\d+\s*,\s*\d+\s*\))?\s+PRIMARY\s+KEY", "INTEGER PRIMARY KEY AUTOINCREMENT", RegexOptions.IgnoreCase)
@@ -165,7 +165,7 @@ Public Class SqlEngine
 
     Private Shared Function StoredDate(ByVal literal As Match) As String
         Dim value As DateTime
-        If DateTime.TryParse(literal.Groups(1).Value, CultureInfo.CurrentCulture, DateTimeStyles.None, value) Then
+        If DateTime.TryParse(literal.Groups(1).Value, CultureInfo.InvariantCulture, DateTimeStyles.None, value) Then
             Return "'" & value.ToString(StoredDateFormat, CultureInfo.InvariantCulture) & "'"
         End If
         Return literal.Value

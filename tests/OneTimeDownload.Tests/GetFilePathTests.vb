@@ -26,6 +26,11 @@ Public Class GetFilePathTests
 
         Assert.Equal("books\d.pdf", manager.GetFilePath(linkId, "10.0.0.1", status))
         Assert.Equal(LinkStatus.Valid, status)
+
+        linkId = manager.CreateLink("books\d.pdf", "D", Now.AddDays(1), 24, 1)
+        manager.GetFilePath(linkId, "::1", status)
+        Assert.Null(manager.GetFilePath(linkId, "fe80::2", status))
+        Assert.Equal(LinkStatus.IpLimited, status)
     End Sub
 
     <Fact>

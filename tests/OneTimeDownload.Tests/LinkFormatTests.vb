@@ -43,4 +43,30 @@ Public Class LinkFormatTests
         Assert.Throws(Of FileLoadException)(Sub() manager.SendTheFile(Path.Combine(folder, "missing.pdf"), New HttpResponse(New StringWriter())))
     End Sub
 
+    <Fact>
+    Public Sub APageInTheSiteIsRedirectedToByItsUrl()
+        Dim manager As LinkManager = CreateManager()
+        Dim site As String = Path.Combine(Path.GetTempPath(), "OTD-Site-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(site, "Pages"))
+        File.WriteAllText(Path.Combine(site, "Pages", "Choice.aspx"), "<html></html>")
+        AppDomain.CurrentDomain.SetData(".appPath", site & Path.DirectorySeparatorChar)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/app")
+        Try
+            Assert.Equal("/app/Pages/Choice.aspx", RedirectOf(manager, Path.Combine(site, "Pages", "Choice.aspx")))
+            Dim outside As String = Path.Combine(Path.GetTempPath(), "OTD-Page-" & Guid.NewGuid().ToString("N") & ".htm")
+            File.WriteAllText(outside, "<html></html>")
+            Assert.Throws(Of FileLoadException)(Function() RedirectOf(manager, outside))
+        Finally
+            AppDomain.CurrentDomain.SetData(".appPath", Nothing)
+            AppDomain.CurrentDomain.SetData(".appVPath", Nothing)
+        End Try
+    End Sub
+
+    Private Function RedirectOf(ByVal manager As LinkManager, ByVal page As String) As String
+        Dim response As New HttpResponse(New StringWriter())
+        Dim context As New HttpContext(New HttpRequest("otd.aspx", "http://localhost/app/otd.aspx", "LinkID=id1"), response)
+        manager.SendTheFile(page, response)
+        Return response.RedirectLocation
+    End Function
+
 End Class
