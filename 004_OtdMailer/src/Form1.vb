@@ -74,6 +74,10 @@ Public Class Form1
             MsgBox("Please enter a sender 'From' address.")
             Return
         End If
+        If m_MailTextTemplate = "" AndAlso m_MailHtmlTemplate = "" Then
+            MsgBox("Please open a message file.")
+            Return
+        End If
         System.Web.Mail.SmtpMail.SmtpServer = txtsmtpserver.Text.Trim()
         cmdMail.Enabled = False
         Dim service As New OneTimeDownload.FreeEbookExample11.CreateNewLink()
@@ -84,6 +88,7 @@ Public Class Form1
             m_Sent = New ArrayList()
         End If
         Dim total As Integer = 0
+        Dim failed As String = ""
         Dim message As New System.Web.Mail.MailMessage()
         message.From = txtFrom.Text.Trim
         message.Subject = txtSubject.Text
@@ -93,32 +98,40 @@ Public Class Form1
         Else
             message.BodyFormat = System.Web.Mail.MailFormat.Text
         End If
-        For Each email As String In lstOutgoing.Items
+        For Each email As String In New ArrayList(lstOutgoing.Items)
             ' Addresses already sent in this session are skipped, so pressing Send again resumes
             ' after the last success.
             If Not m_Sent.Contains(email) Then
-                Dim link As String = service.GetBookLink("Order your ebook")
-                message.To = email
-                If m_MailHtmlTemplate <> "" Then
-                    ' The link replaces {0}; literal braces in the template must be doubled, or
-                    ' String.Format throws.
-                    message.Body = String.Format(m_MailHtmlTemplate, link)
-                Else
-                    message.Body = String.Format(m_MailTextTemplate, link)
-                End If
-                System.Web.Mail.SmtpMail.Send(message)
-                ' The address is logged and marked sent only after Send returns.
-                m_OutputLog.WriteLine(email)
-                m_OutputLog.Flush()
-                lblSent.Text = email
-                m_Sent.Add(email)
-                total = total + 1
-                ' Lets the label repaint between messages, since the loop runs on the UI thread.
-                Application.DoEvents()
+                Try
+                    Dim link As String = service.GetBookLink("Order your ebook")
+                    message.To = email
+                    If m_MailHtmlTemplate <> "" Then
+                        ' The link replaces {0}; literal braces in the template must be doubled, or
+                        ' String.Format throws.
+                        message.Body = String.Format(m_MailHtmlTemplate, link)
+                    Else
+                        message.Body = String.Format(m_MailTextTemplate, link)
+                    End If
+                    System.Web.Mail.SmtpMail.Send(message)
+                    ' The address is logged and marked sent only after Send returns.
+                    m_OutputLog.WriteLine(email)
+                    m_OutputLog.Flush()
+                    lblSent.Text = email
+                    m_Sent.Add(email)
+                    total = total + 1
+                    ' Lets the label repaint between messages, since the loop runs on the UI thread.
+                    Application.DoEvents()
+                Catch ex As Exception
+                    ' The address stays unsent, so the next Send Mail tries it again.
+                    failed += vbCrLf + email + ": " + ex.Message
+                End Try
             End If
         Next
         cmdMail.Enabled = True
         lblSent.Text += ": total sent " + total.ToString
+        If failed <> "" Then
+            MsgBox("Not sent:" + failed)
+        End If
     End Sub
 
     Private Sub mnuOpenList_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuOpenList.Click
@@ -132,13 +145,13 @@ Public Class Form1
             Dim mradr As New StreamReader(OpenMailList.FileName)
             Dim eml As String
             Do
-                ' Trim turns the Nothing at end of file into "", so reading also stops at the
-                ' first blank line.
-                eml = Trim(mradr.ReadLine())
-                If eml <> "" AndAlso Not lstOutgoing.Items.Contains(eml) Then
-                    lstOutgoing.Items.Add(eml)
+                ' Blank lines are skipped; reading stops at the end of the file.
+                eml = mradr.ReadLine()
+                If Trim(eml) <> "" AndAlso Not lstOutgoing.Items.Contains(Trim(eml)) Then
+                    lstOutgoing.Items.Add(Trim(eml))
                 End If
-            Loop Until eml = ""
+            Loop Until eml Is Nothing
+            mradr.Close()
             If Not m_OutputLog Is Nothing Then
                 m_OutputLog.Close()
             End If

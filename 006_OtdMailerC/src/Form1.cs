@@ -384,6 +384,12 @@ namespace OtdMailer_C {
                 return;
             }
 
+            if (string.IsNullOrEmpty(m_MailTextTemplate) && string.IsNullOrEmpty(m_MailHtmlTemplate))
+            {
+                MessageBox.Show("Please open a message file.");
+                return;
+            }
+
             System.Web.Mail.SmtpMail.SmtpServer = (txtsmtpserver.Text.Trim());
             cmdMail.Enabled = false;
 
@@ -401,6 +407,7 @@ namespace OtdMailer_C {
                 m_Sent = new System.Collections.ArrayList();
             }
 
+            string failed = "";
             System.Web.Mail.MailMessage aMail = new System.Web.Mail.MailMessage();
 
             aMail.From = txtFrom.Text.Trim();
@@ -417,39 +424,47 @@ namespace OtdMailer_C {
 
             // Items already in m_Sent are skipped, so clicking again after adding addresses mails
             // only the new ones.
-            foreach (string Item in lstOutgoing.Items)
+            foreach (string Item in new ArrayList(lstOutgoing.Items))
             {
                 if ((!m_Sent.Contains(Item)))
                 {
-                    // Fetched per recipient because each link is single-use and must not be
-                    // shared.
-                    string aUrl = aCreateLink.GetBookLink("Order your ebook");
-                    aMail.To = Item;
-                    if (m_MailHtmlTemplate != "")
+                    try
                     {
-                        // The template goes through string.Format, so {0} becomes the link. Any
-                        // other literal brace must be doubled ({{ or }}), or Format throws.
-                        aMail.Body = string.Format(m_MailHtmlTemplate, aUrl);
+                        // Fetched per recipient because each link is single-use and must not be
+                        // shared.
+                        string aUrl = aCreateLink.GetBookLink("Order your ebook");
+                        aMail.To = Item;
+                        if (m_MailHtmlTemplate != "")
+                        {
+                            // The template goes through string.Format, so {0} becomes the link. Any
+                            // other literal brace must be doubled ({{ or }}), or Format throws.
+                            aMail.Body = string.Format(m_MailHtmlTemplate, aUrl);
+                        }
+                        else
+                        {
+                            aMail.Body = string.Format(m_MailTextTemplate, aUrl);
+                        }
+
+                        // Order matters. The address is logged and marked sent only after Send
+                        // returns. If Send throws, it stays unsent and a retry will mail it.
+                        System.Web.Mail.SmtpMail.Send(aMail);
+                        m_OutputLog.WriteLine(Item);
+                        // Flushed per address so the log matches what was sent even if the run stops
+                        // partway.
+                        m_OutputLog.Flush();
+                        lblSent.Text = Item;
+                        m_Sent.Add(Item);
+
+                        useCounter = useCounter + 1;
+                        // Lets the label repaint during the loop. The button was disabled above so
+                        // this can't start a second run.
+                        Application.DoEvents();
                     }
-                    else
+                    catch (Exception ex)
                     {
-                        aMail.Body = string.Format(m_MailTextTemplate, aUrl);
+                        // The address stays unsent, so the next Send Mail tries it again.
+                        failed += "\r\n" + Item + ": " + ex.Message;
                     }
-
-                    // Order matters. The address is logged and marked sent only after Send
-                    // returns. If Send throws, it stays unsent and a retry will mail it.
-                    System.Web.Mail.SmtpMail.Send(aMail);
-                    m_OutputLog.WriteLine(Item);
-                    // Flushed per address so the log matches what was sent even if the run stops
-                    // partway.
-                    m_OutputLog.Flush();
-                    lblSent.Text = Item;
-                    m_Sent.Add(Item);
-
-                    useCounter = useCounter + 1;
-                    // Lets the label repaint during the loop. The button was disabled above so
-                    // this can't start a second run.
-                    Application.DoEvents();
                  }
 
             }
@@ -458,6 +473,10 @@ namespace OtdMailer_C {
             cmdMail.Enabled = true;
 
             lblSent.Text += ": total sent " + useCounter.ToString();
+            if (failed != "")
+            {
+                MessageBox.Show("Not sent:" + failed);
+            }
 
         }
 
@@ -490,7 +509,12 @@ namespace OtdMailer_C {
                         }
                     }
                 } while (uselin != null);
+                reader.Close();
 
+                if ((m_OutputLog != null))
+                {
+                    m_OutputLog.Close();
+                }
                 // Opened for append, so earlier runs against this list stay in the log.
                 m_OutputLog = new StreamWriter(OpenMailList.FileName + ".log", true);
             }

@@ -33,4 +33,9 @@ Public Class DesktopTests
         AssertSendMailMailsEachNewAddressItsLink(New OtdMailer.Form1(), "http://onetimedownload.example/")
     End Sub
 
+    <Fact>
+    Public Sub TheMailersSendMailGoesOnPastAFailureAndWantsAMessageFile()
+        AssertSendMailGoesOnPastAFailureAndWantsAMessageFile(New OtdMailer.Form1())
+    End Sub
+
 End Class

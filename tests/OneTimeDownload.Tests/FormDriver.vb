@@ -24,6 +24,35 @@ Public Module FormDriver
         Find(Of Button)(form, "cmdAdd").PerformClick()
     End Sub
 
+    ''' <summary>
+    ''' Runs the action while closing each message box that it shows, and counts them.
+    ''' </summary>
+    Public Function MessageBoxesShownBy(ByVal action As Action) As Integer
+        Dim shown As Integer = 0
+        Dim closer As New Timer()
+        closer.Interval = 100
+        AddHandler closer.Tick, Sub()
+                                    For Each open As Form In Application.OpenForms
+                                        If open.Modal Then
+                                            open.Close()
+                                            shown += 1
+                                            Exit For
+                                        End If
+                                    Next
+                                End Sub
+        closer.Start()
+        action()
+        closer.Stop()
+        Return shown
+    End Function
+
+    Public Sub FillSendFields(ByVal form As Form)
+        form.Show()
+        Find(Of TextBox)(form, "txtsmtpserver").Text = "127.0.0.1"
+        Find(Of TextBox)(form, "txtSubject").Text = "Your free eBook"
+        Find(Of TextBox)(form, "txtFrom").Text = "books@example.com"
+    End Sub
+
     Public Sub AssertAddAddsATypedAddressOnce(ByVal form As Form)
         form.Show()
         AddAddress(form, "a@example.com")
@@ -42,10 +71,7 @@ Public Module FormDriver
         Dim logFile As String = Application.ExecutablePath & ".log"
         File.Delete(logFile)
         Using services As New MailerServices()
-            form.Show()
-            Find(Of TextBox)(form, "txtsmtpserver").Text = "127.0.0.1"
-            Find(Of TextBox)(form, "txtSubject").Text = "Your free eBook"
-            Find(Of TextBox)(form, "txtFrom").Text = "books@example.com"
+            FillSendFields(form)
             form.GetType().GetField("m_MailTextTemplate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, "Download it here: {0}")
             form.GetType().GetField("m_MailHtmlTemplate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, "")
             AddAddress(form, "a@example.com")
@@ -67,6 +93,36 @@ Public Module FormDriver
             form.Close()
         End Using
         Assert.Equal(New String() {"a@example.com", "b@example.com"}, File.ReadAllLines(logFile))
+    End Sub
+
+    ''' <summary>
+    ''' Without a message file Send Mail asks for one. An address that fails is reported once the
+    ''' others are sent and stays unsent, and an address added meanwhile waits for the next click.
+    ''' </summary>
+    Public Sub AssertSendMailGoesOnPastAFailureAndWantsAMessageFile(ByVal form As Form)
+        Using services As New MailerServices()
+            FillSendFields(form)
+            AddAddress(form, "a@example.com")
+            Assert.Equal(1, MessageBoxesShownBy(Sub() Find(Of Button)(form, "cmdMail").PerformClick()))
+            Assert.Equal(0, services.SoapActions.Count)
+
+            form.GetType().GetField("m_MailTextTemplate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, "Here: {0}")
+            form.GetType().GetField("m_MailHtmlTemplate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, "")
+            AddAddress(form, "not an address")
+            AddAddress(form, "b@example.com")
+            Dim label As Label = Find(Of Label)(form, "lblSent")
+            AddHandler label.TextChanged, Sub() If label.Text = "a@example.com" Then AddAddress(form, "c@example.com")
+
+            Assert.Equal(1, MessageBoxesShownBy(Sub() Find(Of Button)(form, "cmdMail").PerformClick()))
+            Assert.Equal(2, services.Mails.Count)
+            Assert.Contains("b@example.com", services.Mails(1))
+            Assert.True(Find(Of Button)(form, "cmdMail").Enabled)
+
+            Assert.Equal(1, MessageBoxesShownBy(Sub() Find(Of Button)(form, "cmdMail").PerformClick()))
+            Assert.Equal(3, services.Mails.Count)
+            Assert.Contains("c@example.com", services.Mails(2))
+            form.Close()
+        End Using
     End Sub
 
 End Module

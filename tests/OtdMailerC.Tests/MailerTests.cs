@@ -19,5 +19,11 @@ namespace OtdMailerC.Tests
 		{
 			FormDriver.AssertSendMailMailsEachNewAddressItsLink(new OtdMailer_C.Form1(), "http://OneTimeDownload.example/");
 		}
+
+		[Fact]
+		public void SendMailGoesOnPastAFailureAndWantsAMessageFile()
+		{
+			FormDriver.AssertSendMailGoesOnPastAFailureAndWantsAMessageFile(new OtdMailer_C.Form1());
+		}
 	}
 }
