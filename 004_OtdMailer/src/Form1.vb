@@ -89,6 +89,7 @@ Public Class Form1
         End If
         Dim total As Integer = 0
         Dim failed As String = ""
+        Dim failure As Exception = Nothing
         Dim message As New System.Web.Mail.MailMessage()
         message.From = txtFrom.Text.Trim
         message.Subject = txtSubject.Text
@@ -123,14 +124,15 @@ Public Class Form1
                     Application.DoEvents()
                 Catch ex As Exception
                     ' The address stays unsent, so the next Send Mail tries it again.
-                    failed += vbCrLf + email + ": " + ex.Message
+                    failed += vbCrLf + email
+                    failure = ex
                 End Try
             End If
         Next
         cmdMail.Enabled = True
         lblSent.Text += ": total sent " + total.ToString
         If failed <> "" Then
-            MsgBox("Not sent:" + failed)
+            MsgBox("Not sent:" + failed + vbCrLf + vbCrLf + failure.Message)
         End If
     End Sub
 

@@ -408,6 +408,7 @@ namespace OtdMailer_C {
             }
 
             string failed = "";
+            Exception failure = null;
             System.Web.Mail.MailMessage aMail = new System.Web.Mail.MailMessage();
 
             aMail.From = txtFrom.Text.Trim();
@@ -463,7 +464,8 @@ namespace OtdMailer_C {
                     catch (Exception ex)
                     {
                         // The address stays unsent, so the next Send Mail tries it again.
-                        failed += "\r\n" + Item + ": " + ex.Message;
+                        failed += "\r\n" + Item;
+                        failure = ex;
                     }
                  }
 
@@ -475,7 +477,7 @@ namespace OtdMailer_C {
             lblSent.Text += ": total sent " + useCounter.ToString();
             if (failed != "")
             {
-                MessageBox.Show("Not sent:" + failed);
+                MessageBox.Show("Not sent:" + failed + "\r\n\r\n" + failure.Message);
             }
 
         }
