@@ -53,6 +53,14 @@ Public Module FormDriver
         Find(Of TextBox)(form, "txtFrom").Text = "books@example.com"
     End Sub
 
+    ''' <summary>
+    ''' Leaves the template fields as Open Message File does for a .txt file alone.
+    ''' </summary>
+    Public Sub LoadTextTemplate(ByVal form As Form, ByVal template As String)
+        form.GetType().GetField("m_MailTextTemplate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, template)
+        form.GetType().GetField("m_MailHtmlTemplate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, "")
+    End Sub
+
     Public Sub AssertAddAddsATypedAddressOnce(ByVal form As Form)
         form.Show()
         AddAddress(form, "a@example.com")
@@ -72,8 +80,7 @@ Public Module FormDriver
         File.Delete(logFile)
         Using services As New MailerServices()
             FillSendFields(form)
-            form.GetType().GetField("m_MailTextTemplate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, "Download it here: {0}")
-            form.GetType().GetField("m_MailHtmlTemplate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, "")
+            LoadTextTemplate(form, "Download it here: {0}")
             AddAddress(form, "a@example.com")
 
             Find(Of Button)(form, "cmdMail").PerformClick()
@@ -106,8 +113,7 @@ Public Module FormDriver
             Assert.Equal(1, MessageBoxesShownBy(Sub() Find(Of Button)(form, "cmdMail").PerformClick()))
             Assert.Equal(0, services.SoapActions.Count)
 
-            form.GetType().GetField("m_MailTextTemplate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, "Here: {0}")
-            form.GetType().GetField("m_MailHtmlTemplate", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, "")
+            LoadTextTemplate(form, "Here: {0}")
             AddAddress(form, "not an address")
             AddAddress(form, "b@example.com")
             Dim label As Label = Find(Of Label)(form, "lblSent")
