@@ -333,11 +333,11 @@ Public Class LinkManager
 
         Dim db As New LinkManager2(con, prov)
         Try
-            Dim status As LinkStatus, DataRow As DataRow
+            Dim status As LinkStatus
 
             ' The parent goes through the same ClaimLink check as a download, so children are
             ' listed only while the parent link is Valid.
-            DataRow = db.ClaimLink(ParentId, RequestingIP, status)
+            db.ClaimLink(ParentId, RequestingIP, status)
             ls = status
 
             ' For any status other than Valid this returns Nothing, so callers must check ls

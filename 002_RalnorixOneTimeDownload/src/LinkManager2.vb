@@ -23,7 +23,7 @@ Friend Class LinkManager2
     ''' </summary>
     Dim Shared DateDelimList As Hashtable = Hashtable.Synchronized(New Hashtable)
     Const ExtractIpData = "((?<ip>[^;]+);?)+"
-    Shared IpRefex As Regex = New Regex(ExtractIpData)
+    Shared IpRegex As Regex = New Regex(ExtractIpData)
 
     Public Sub New(ByVal ConnectionString As String, ByVal ConnectionType As DatabaseProvider)
         m_ConnectionType = ConnectionType
@@ -207,7 +207,7 @@ Friend Class LinkManager2
             Return IpCheckResult.NewRequester
         End If
 
-        Dim usedIps As Collections.Specialized.StringCollection = ConvertIpddresses(historyobj.ToString())
+        Dim usedIps As Collections.Specialized.StringCollection = ConvertIpAddresses(historyobj.ToString())
 
         If usedIps.Contains(NewIP) Then
             Return IpCheckResult.AlreadyListed
@@ -225,11 +225,11 @@ Friend Class LinkManager2
     ''' RequestingIPs holds addresses separated by ';'. Text the pattern cannot match gives an
     ''' empty collection.
     ''' </summary>
-    Private Function ConvertIpddresses(ByVal ipdata As String) As Collections.Specialized.StringCollection
+    Private Function ConvertIpAddresses(ByVal ipdata As String) As Collections.Specialized.StringCollection
         Dim address As Match
 
-        SyncLock IpRefex
-            address = IpRefex.Match(ipdata)
+        SyncLock IpRegex
+            address = IpRegex.Match(ipdata)
         End SyncLock
 
         Dim result As New Collections.Specialized.StringCollection
@@ -299,9 +299,9 @@ Friend Class LinkManager2
                 ' The first claim replaces ValidUntil with now plus ActiveTime hours, whether
                 ' the stored expiration was earlier or later. For example, a first request at
                 ' 10:00 with ActiveTime 24 gives 10:00 the next day.
-                Dim expiration As Integer = linkrow.Item("ActiveTime")
+                Dim activeHours As Integer = linkrow.Item("ActiveTime")
 
-                linkrow.Item("ValidUntil") = LinkQueries.FormatDate(req.AddHours(expiration), 0)
+                linkrow.Item("ValidUntil") = LinkQueries.FormatDate(req.AddHours(activeHours), 0)
 
             End If
 
