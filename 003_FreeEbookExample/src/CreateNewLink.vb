@@ -78,7 +78,6 @@ Public Class CreateNewLink
         ' The parent link must be created first, because every book link below passes its ID as
         ' their parent.
         Dim strBookOptionLinkId As String   'Linkid for the page that presents the options
-        Dim strLinkId As String    'Linkid to pass back.
 
         'in a real application you would use this path probably from a configuration file
         'and would insure the user or aspnet_wp models had read permissions for the path
@@ -101,41 +100,41 @@ Public Class CreateNewLink
             "Choose your free TechEd eBook", _
             Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS)
         'Visual Basic or C#
-        strLinkId = lm.CreateLink(strPath & "\VBorCSharp.pdf", _
+        lm.CreateLink(strPath & "\VBorCSharp.pdf", _
             "Visual Basic or C#: Which to Choose", _
             Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, _
             strBookOptionLinkId, M_LINKSETNUMBER)
         'Regular Expressions with .NET
-        strLinkId = lm.CreateLink(strPath & "\RegEx.pdf", _
+        lm.CreateLink(strPath & "\RegEx.pdf", _
             "Regular Expressions with .NET", _
             Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, _
             strBookOptionLinkId, M_LINKSETNUMBER)
         'Obfuscating .NET
-        strLinkId = lm.CreateLink(strPath & "\Obfuscating.pdf", _
+        lm.CreateLink(strPath & "\Obfuscating.pdf", _
             "Obfuscating .NET: Protecting your code from prying eyes", _
             Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, _
             strBookOptionLinkId, M_LINKSETNUMBER)
 
         'Tracing and Logging with .NET
-        strLinkId = lm.CreateLink(strPath & "\TracingAndLogging.pdf", _
+        lm.CreateLink(strPath & "\TracingAndLogging.pdf", _
             "Tracing and Logging with .NET", _
             Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, _
             strBookOptionLinkId, M_LINKSETNUMBER)
 
         'Exploring .NET Volume 1
-        strLinkId = lm.CreateLink(strPath & "\ExploringVol1.pdf", _
+        lm.CreateLink(strPath & "\ExploringVol1.pdf", _
             "Exploring .NET Volume 1", _
             Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, _
             strBookOptionLinkId, M_LINKSETNUMBER)
 
         'Hijacking .NET Securty 
-        strLinkId = lm.CreateLink(strPath & "\HijackingSecurity.pdf", _
+        lm.CreateLink(strPath & "\HijackingSecurity.pdf", _
             "Hijacking .NET Volume 1: Role based security", _
             Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, _
             strBookOptionLinkId, M_LINKSETNUMBER)
 
         'Introduction to NT/2000 Security with VB6
-        strLinkId = lm.CreateLink(strPath & "\NTSecurityVB6.pdf", _
+        lm.CreateLink(strPath & "\NTSecurityVB6.pdf", _
             "Introduction to NT/2000 Security with VB6", _
             Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, _
             strBookOptionLinkId, M_LINKSETNUMBER)
