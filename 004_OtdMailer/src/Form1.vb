@@ -144,16 +144,16 @@ Public Class Form1
         lstOutgoing.Items.Clear()
         m_Sent = New ArrayList()
         If dlgres = Windows.Forms.DialogResult.OK Then
-            Dim mradr As New StreamReader(OpenMailList.FileName)
-            Dim eml As String
+            Dim reader As New StreamReader(OpenMailList.FileName)
+            Dim line As String
             Do
                 ' Blank lines are skipped; reading stops at the end of the file.
-                eml = mradr.ReadLine()
-                If Trim(eml) <> "" AndAlso Not lstOutgoing.Items.Contains(Trim(eml)) Then
-                    lstOutgoing.Items.Add(Trim(eml))
+                line = reader.ReadLine()
+                If Trim(line) <> "" AndAlso Not lstOutgoing.Items.Contains(Trim(line)) Then
+                    lstOutgoing.Items.Add(Trim(line))
                 End If
-            Loop Until eml Is Nothing
-            mradr.Close()
+            Loop Until line Is Nothing
+            reader.Close()
             If Not m_OutputLog Is Nothing Then
                 m_OutputLog.Close()
             End If
