@@ -316,13 +316,13 @@ namespace OtdMailer_C {
             OpenMailTemplate.InitialDirectory = Path.GetFullPath(Path.GetDirectoryName(Application.ExecutablePath) + "\\..\\..");
 
             DialogResult result = OpenMailTemplate.ShowDialog();
-            if ((result == DialogResult.OK))
+            if (result == DialogResult.OK)
             {
-                string aUseFile = OpenMailTemplate.FileName;
-                string useExtension = Path.GetExtension(aUseFile).ToLower();
-                if (useExtension != ".txt" && useExtension != ".htm" && useExtension != ".html")
+                string pathName = OpenMailTemplate.FileName;
+                string extension = Path.GetExtension(pathName).ToLower();
+                if (extension != ".txt" && extension != ".htm" && extension != ".html")
                 {
-                    MessageBox.Show(("Invalid extension"));
+                    MessageBox.Show("Invalid extension");
                     return;
                 }
                 // Both are reset so a template from an earlier load can't carry over. Later code
@@ -330,25 +330,25 @@ namespace OtdMailer_C {
                 m_MailTextTemplate = "";
                 m_MailHtmlTemplate = "";
 
-                aUseFile = Path.Combine(Path.GetDirectoryName(aUseFile), Path.GetFileNameWithoutExtension(aUseFile));
-                if (File.Exists((aUseFile + ".txt")))
+                pathName = Path.Combine(Path.GetDirectoryName(pathName), Path.GetFileNameWithoutExtension(pathName));
+                if (File.Exists(pathName + ".txt"))
                 {
-                    StreamReader aTextReader = new StreamReader((aUseFile + ".txt"));
-                    m_MailTextTemplate = aTextReader.ReadToEnd();
-                    aTextReader.Close();
+                    StreamReader textReader = new StreamReader(pathName + ".txt");
+                    m_MailTextTemplate = textReader.ReadToEnd();
+                    textReader.Close();
                 }
-                if (File.Exists((aUseFile + ".htm")))
+                if (File.Exists(pathName + ".htm"))
                 {
-                    StreamReader aHtmlReader = new StreamReader((aUseFile + ".htm"));
-                    m_MailHtmlTemplate = aHtmlReader.ReadToEnd();
-                    aHtmlReader.Close();
+                    StreamReader htmlReader = new StreamReader(pathName + ".htm");
+                    m_MailHtmlTemplate = htmlReader.ReadToEnd();
+                    htmlReader.Close();
                 }
                 // .htm wins. .html is read only when no .htm was found.
-                if (m_MailHtmlTemplate == "" && File.Exists((aUseFile + ".html")))
+                if (m_MailHtmlTemplate == "" && File.Exists(pathName + ".html"))
                 {
-                    StreamReader aHtmlReader = new StreamReader((aUseFile + ".html"));
-                    m_MailHtmlTemplate = aHtmlReader.ReadToEnd();
-                    aHtmlReader.Close();
+                    StreamReader htmlReader = new StreamReader(pathName + ".html");
+                    m_MailHtmlTemplate = htmlReader.ReadToEnd();
+                    htmlReader.Close();
                 }
                 // The text template is shown in preference to the HTML one.
                 if (m_MailTextTemplate != "")
@@ -364,21 +364,21 @@ namespace OtdMailer_C {
 
         private void cmdMail_Click(object sender, System.EventArgs e)
         {
-            int useCounter = 0;
+            int total = 0;
 
-            if ((txtsmtpserver.Text.Trim() == ""))
+            if (txtsmtpserver.Text.Trim() == "")
             {
                 MessageBox.Show("Please enter the name or IP address of your SMTP Server used to send the email.");
                 return;
             }
 
-            if ((txtSubject.Text.Trim() == ""))
+            if (txtSubject.Text.Trim() == "")
             {
                 MessageBox.Show("Please enter a subject.");
                 return;
             }
 
-            if ((txtFrom.Text.Trim() == ""))
+            if (txtFrom.Text.Trim() == "")
             {
                 MessageBox.Show("Please enter a sender 'From' address.");
                 return;
@@ -390,73 +390,73 @@ namespace OtdMailer_C {
                 return;
             }
 
-            System.Web.Mail.SmtpMail.SmtpServer = (txtsmtpserver.Text.Trim());
+            System.Web.Mail.SmtpMail.SmtpServer = txtsmtpserver.Text.Trim();
             cmdMail.Enabled = false;
 
-            CreateNewLink aCreateLink = new CreateNewLink();
+            CreateNewLink service = new CreateNewLink();
 
             // Used only when no list was opened. Opening a list points the log at a file beside
             // that list instead.
-            if ((m_OutputLog == null))
+            if (m_OutputLog == null)
             {
-                m_OutputLog = new StreamWriter((Application.ExecutablePath + ".log"), true);
+                m_OutputLog = new StreamWriter(Application.ExecutablePath + ".log", true);
             }
 
-            if ((m_Sent == null))
+            if (m_Sent == null)
             {
                 m_Sent = new System.Collections.ArrayList();
             }
 
             string failed = "";
             Exception failure = null;
-            System.Web.Mail.MailMessage aMail = new System.Web.Mail.MailMessage();
+            System.Web.Mail.MailMessage message = new System.Web.Mail.MailMessage();
 
-            aMail.From = txtFrom.Text.Trim();
-            aMail.Subject = txtSubject.Text;
+            message.From = txtFrom.Text.Trim();
+            message.Subject = txtSubject.Text;
             // HTML is sent whenever an HTML template exists, even if a text one was also loaded.
             if (m_MailHtmlTemplate != "")
             {
-                aMail.BodyFormat = System.Web.Mail.MailFormat.Html;
+                message.BodyFormat = System.Web.Mail.MailFormat.Html;
             }
             else
             {
-                aMail.BodyFormat = System.Web.Mail.MailFormat.Text;
+                message.BodyFormat = System.Web.Mail.MailFormat.Text;
             }
 
             // Items already in m_Sent are skipped, so clicking again after adding addresses mails
             // only the new ones.
-            foreach (string Item in new ArrayList(lstOutgoing.Items))
+            foreach (string email in new ArrayList(lstOutgoing.Items))
             {
-                if ((!m_Sent.Contains(Item)))
+                if (!m_Sent.Contains(email))
                 {
                     try
                     {
                         // Fetched per recipient because each link is single-use and must not be
                         // shared.
-                        string aUrl = aCreateLink.GetBookLink("Order your ebook");
-                        aMail.To = Item;
+                        string link = service.GetBookLink("Order your ebook");
+                        message.To = email;
                         if (m_MailHtmlTemplate != "")
                         {
                             // The template goes through string.Format, so {0} becomes the link. Any
                             // other literal brace must be doubled ({{ or }}), or Format throws.
-                            aMail.Body = string.Format(m_MailHtmlTemplate, aUrl);
+                            message.Body = string.Format(m_MailHtmlTemplate, link);
                         }
                         else
                         {
-                            aMail.Body = string.Format(m_MailTextTemplate, aUrl);
+                            message.Body = string.Format(m_MailTextTemplate, link);
                         }
 
                         // Order matters. The address is logged and marked sent only after Send
                         // returns. If Send throws, it stays unsent and a retry will mail it.
-                        System.Web.Mail.SmtpMail.Send(aMail);
-                        m_OutputLog.WriteLine(Item);
+                        System.Web.Mail.SmtpMail.Send(message);
+                        m_OutputLog.WriteLine(email);
                         // Flushed per address so the log matches what was sent even if the run stops
                         // partway.
                         m_OutputLog.Flush();
-                        lblSent.Text = Item;
-                        m_Sent.Add(Item);
+                        lblSent.Text = email;
+                        m_Sent.Add(email);
 
-                        useCounter = useCounter + 1;
+                        total = total + 1;
                         // Lets the label repaint during the loop. The button was disabled above so
                         // this can't start a second run.
                         Application.DoEvents();
@@ -464,7 +464,7 @@ namespace OtdMailer_C {
                     catch (Exception ex)
                     {
                         // The address stays unsent, so the next Send Mail tries it again.
-                        failed += "\r\n" + Item;
+                        failed += "\r\n" + email;
                         failure = ex;
                     }
                  }
@@ -474,7 +474,7 @@ namespace OtdMailer_C {
 
             cmdMail.Enabled = true;
 
-            lblSent.Text += ": total sent " + useCounter.ToString();
+            lblSent.Text += ": total sent " + total.ToString();
             if (failed != "")
             {
                 MessageBox.Show("Not sent:" + failed + "\r\n\r\n" + failure.Message);
@@ -491,29 +491,29 @@ namespace OtdMailer_C {
 
             m_Sent = new System.Collections.ArrayList();
 
-            if ((result == DialogResult.OK))
+            if (result == DialogResult.OK)
             {
                 StreamReader reader = new StreamReader(OpenMailList.FileName);
 
-                string uselin;
+                string line;
 
                 do
                 {
-                    uselin = reader.ReadLine();
-                    if ((uselin != null))
+                    line = reader.ReadLine();
+                    if (line != null)
                     {
-                        uselin = uselin.Trim();
+                        line = line.Trim();
                         // Lines are trimmed. Blank lines and exact duplicates are dropped, and
                         // case counts.
-                        if (uselin != "" && lstOutgoing.Items.Contains(uselin) == false)
+                        if (line != "" && lstOutgoing.Items.Contains(line) == false)
                         {
-                            lstOutgoing.Items.Add((uselin));
+                            lstOutgoing.Items.Add(line);
                         }
                     }
-                } while (uselin != null);
+                } while (line != null);
                 reader.Close();
 
-                if ((m_OutputLog != null))
+                if (m_OutputLog != null)
                 {
                     m_OutputLog.Close();
                 }
@@ -527,7 +527,7 @@ namespace OtdMailer_C {
 
         private void Form1_Closing(object sender, System.ComponentModel.CancelEventArgs e)
         {
-            if ((m_OutputLog != null))
+            if (m_OutputLog != null)
             {
                 m_OutputLog.Close();
             }
@@ -536,9 +536,9 @@ namespace OtdMailer_C {
         private void cmdAdd_Click(object sender, System.EventArgs e)
         {
             // Duplicates are skipped by exact match on the text as typed.
-            if ((lstOutgoing.Items.Contains(txtemail.Text) == false))
+            if (lstOutgoing.Items.Contains(txtemail.Text) == false)
             {
-                lstOutgoing.Items.Add((txtemail.Text));
+                lstOutgoing.Items.Add(txtemail.Text);
             }
         }
     }
