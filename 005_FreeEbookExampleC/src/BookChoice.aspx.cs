@@ -71,8 +71,7 @@ namespace FreeEbookExample_C
 				return;
 			}
 
-			int iclick = ds.Tables[0].Rows.Count;
-			switch (iclick)
+			switch (ds.Tables[0].Rows.Count)
 			{
 				case 0:
 					ErrorTransfer(LinkStatus.Expired);

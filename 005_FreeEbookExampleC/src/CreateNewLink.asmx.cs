@@ -50,27 +50,27 @@ namespace FreeEbookExample_C
 		[ WebMethod ]
 		public string GetBookLink(string Description)
 		{
-			string connectionString = Application["Connectionstring"].ToString();
+			string connectionString = Application["ConnectionString"].ToString();
 			string OtdBaseUrl = Application["OtdBaseUrl"].ToString();
 			DatabaseProvider pt = (DatabaseProvider)Application["ConnectionType"];
 			LinkManager otdmanager = new LinkManager(connectionString, pt);
-			string p = Server.MapPath("books") ;
+			string booksPath = Server.MapPath("books");
 			string parentLink = otdmanager.CreateLink("BookChoice.aspx", "Choose your free TechEd eBook",
 				DateTime.Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS);
 
-			otdmanager.CreateLink(p + "\\VBorCSharp.pdf", "Visual Basic or C#: Which to Choose",
+			otdmanager.CreateLink(booksPath + "\\VBorCSharp.pdf", "Visual Basic or C#: Which to Choose",
 				DateTime.Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, parentLink, M_LINKSETNUMBER);
-			otdmanager.CreateLink(p + "\\RegEx.pdf", "Regular Expressions with .NET",
+			otdmanager.CreateLink(booksPath + "\\RegEx.pdf", "Regular Expressions with .NET",
 				DateTime.Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, parentLink, M_LINKSETNUMBER);
-			otdmanager.CreateLink(p + "\\Obfuscating.pdf", "Obfuscating .NET: Protecting your code from prying eyes",
+			otdmanager.CreateLink(booksPath + "\\Obfuscating.pdf", "Obfuscating .NET: Protecting your code from prying eyes",
 				DateTime.Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, parentLink, M_LINKSETNUMBER);
-			otdmanager.CreateLink(p + "\\TracingAndLogging.pdf", "Tracing and Logging with .NET",
+			otdmanager.CreateLink(booksPath + "\\TracingAndLogging.pdf", "Tracing and Logging with .NET",
 				DateTime.Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, parentLink, M_LINKSETNUMBER);
-			otdmanager.CreateLink(p + "\\ExploringVol1.pdf", "Exploring .NET Volume 1",
+			otdmanager.CreateLink(booksPath + "\\ExploringVol1.pdf", "Exploring .NET Volume 1",
 				DateTime.Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, parentLink, M_LINKSETNUMBER);
-			otdmanager.CreateLink(p + "\\HijackingSecurity.pdf", "Hijacking .NET Volume 1: Role based security",
+			otdmanager.CreateLink(booksPath + "\\HijackingSecurity.pdf", "Hijacking .NET Volume 1: Role based security",
 				DateTime.Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, parentLink, M_LINKSETNUMBER);
-			otdmanager.CreateLink(p + "\\NTSecurityVB6.pdf", "Introduction to NT/2000 Security with VB6",
+			otdmanager.CreateLink(booksPath + "\\NTSecurityVB6.pdf", "Introduction to NT/2000 Security with VB6",
 				DateTime.Now.AddDays(M_DAYSVALID), M_HOURSLINKACTIVE, M_MAXIPS, parentLink, M_LINKSETNUMBER);
 
 

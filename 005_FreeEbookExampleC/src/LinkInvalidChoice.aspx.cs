@@ -68,7 +68,7 @@ namespace FreeEbookExample_C
                     lblIP.Visible = true;
                     break;
                 case LinkStatus.Exception:
-                    lblServerError.Visible = true; ;
+                    lblServerError.Visible = true;
                     break;
             }
 		}
