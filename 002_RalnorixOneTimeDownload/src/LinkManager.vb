@@ -33,7 +33,7 @@ End Enum
 Public Class LinkManager
 
     ''' <summary>
-    ''' Every public method builds its own LinkManager2 from this connection string and provider
+    ''' Every public method builds its own LinkStore from this connection string and provider
     ''' and disposes it in Finally, so no connection outlives a call.
     ''' </summary>
     Dim con As String
@@ -97,9 +97,9 @@ Public Class LinkManager
     ''' </summary>
     Public Sub VerifyDB()
 
-        Dim db As LinkManager2
+        Dim db As LinkStore
 
-        db = New LinkManager2(con, prov)
+        db = New LinkStore(con, prov)
         Try
             db.EnsureSchema()
         Catch ex As Exception
@@ -143,7 +143,7 @@ Public Class LinkManager
                                 ByVal ActiveHours As Integer, ByVal MaxIPs As Integer, ByVal ParentID As String, ByVal ExclusionSet As Integer) As String
 
 
-        Dim db As New LinkManager2(con, prov)
+        Dim db As New LinkStore(con, prov)
         Try
             CreateLink = db.CreateLink(FilePath, Description, ExpirationDate, ActiveHours, MaxIPs, ParentID, ExclusionSet)
         Catch ex As Exception
@@ -227,7 +227,7 @@ Public Class LinkManager
     ''' <param name="ls"> Returned link status</param>
     ''' <returns>Path to file or null string</returns>
     Public Function GetFilePath(ByVal LinkId As String, ByVal Ip As String, ByRef ls As LinkStatus) As String
-        Dim db As New LinkManager2(con, prov)
+        Dim db As New LinkStore(con, prov)
 
         Try
             Dim status As LinkStatus
@@ -331,7 +331,7 @@ Public Class LinkManager
     Public Function GetChildLinks(ByVal ParentId As String, ByVal RequestingIP As String, ByRef ls As LinkStatus) As DataSet
         'return the child nodes of the given parent node
 
-        Dim db As New LinkManager2(con, prov)
+        Dim db As New LinkStore(con, prov)
         Try
             Dim status As LinkStatus
 
@@ -362,7 +362,7 @@ Public Class LinkManager
     ''' </summary>
     ''' <remarks>Does not delete linked file</remarks>
     Public Sub DeleteExpiredLinks()
-        Dim db As New LinkManager2(con, prov)
+        Dim db As New LinkStore(con, prov)
         Try
             db.DeleteExpiredLinks()
         Catch ex As Exception

@@ -7,7 +7,7 @@ Imports System.Text.RegularExpressions
 ''' wraps that connection in its own ConnectionHelper and disposes the helper afterwards, which
 ''' leaves the connection open.
 ''' </summary>
-Friend Class LinkManager2
+Friend Class LinkStore
     Implements IDisposable
 
     'All public methods abstract the database so that the internals can be easily adjusted to
