@@ -183,12 +183,12 @@ Public Class LinkManager
     '''          links. See the documentation for more information.</remarks>
     Public Function GetSimpleLink(ByVal LinkId As String, ByVal BaseURL As String) As String
         If BaseURL <> "" Then
-            Dim test As String
-            test = BaseURL.ToLower
-            If Not test.EndsWith(".aspx") AndAlso _
-               Not test.EndsWith(".asp") AndAlso _
-               Not test.EndsWith(".html") AndAlso _
-               Not test.EndsWith(".htm") Then
+            Dim lowerUrl As String
+            lowerUrl = BaseURL.ToLower
+            If Not lowerUrl.EndsWith(".aspx") AndAlso _
+               Not lowerUrl.EndsWith(".asp") AndAlso _
+               Not lowerUrl.EndsWith(".html") AndAlso _
+               Not lowerUrl.EndsWith(".htm") Then
                 If Not BaseURL.EndsWith("/") Then
                     BaseURL = BaseURL + "/"
                 End If
