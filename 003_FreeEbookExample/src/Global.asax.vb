@@ -56,7 +56,7 @@ Public Class [Global]
             Case "sql"
                 olp = Ralnorix.OneTimeDownload.DatabaseProvider.SqlClient
             Case "odbc"
-                olp = Ralnorix.OneTimeDownload.DatabaseProvider.Odbc
+                olp = Ralnorix.OneTimeDownload.DatabaseProvider.ODBC
         End Select
 
         ' Stored as the enum value, so readers cast it back to DatabaseProvider.
